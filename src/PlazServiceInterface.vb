@@ -1,0 +1,4 @@
+Public Interface PlazServiceInterface
+    Sub Start()
+    Sub [Stop]()
+End Interface
