@@ -17,6 +17,7 @@ Public Class Activation
         _RegIcon = theIcon
         [Global].BuyURL = buyNowURL
         RegBox = New frmRegister
+        frmSplash = SplashScreen
 
         Try
             appStart = DateAndTime.Now
@@ -360,6 +361,32 @@ Public Class Activation
             frmSplash.Close()
         End If
         Return False
+    End Function
+
+    ''' <summary>
+    ''' Sends request to the first server in ServerList that answers and returns ProcessReturn's
+    ''' answer for its reply, or ServerNotFound when no server answers.
+    ''' </summary>
+    Public Shared Function checkActivationWithServer(ByVal request As String) As serverResponse
+        Dim stream As NetworkStream = ActivationController.Connect()
+        If stream Is Nothing Then Return serverResponse.ServerNotFound
+        Try
+            SecureChannel.AttemptWriteTrialKeyRequest(PublicKey, request, stream)
+            Dim reply As String = System.Text.Encoding.ASCII.GetString(SecureChannel.ReadBytes(PublicKey, stream))
+            Return ProcessReturn(reply, getAction(reply), stream)
+        Finally
+            stream.Close()
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' True when a server in ServerList answers.
+    ''' </summary>
+    Private Shared Function testServer() As Boolean
+        Dim stream As NetworkStream = ActivationController.Connect()
+        If stream Is Nothing Then Return False
+        stream.Close()
+        Return True
     End Function
 
     Private Shared Function checkLocalActivation() As Boolean

@@ -782,7 +782,7 @@ Public Class clsJoystickSlim
         Content &= "<joystickData>"
         Content &= getJoystickSettingsXML()
         Content &= "</joystickData>"
-        SaveTextToFile(Content, sFile, String.Empty)
+        modStringManipulation.SaveTextToFile(Content, sFile, String.Empty)
 
     End Sub
 

@@ -55,8 +55,8 @@ Public Class clsLanguage
             ' Only a count written with additionalStrings="0" is read. Without it numQuestions
             ' stays 0 and the count check below reports a mismatch.
             Dim numQuestions As Long = CLng(extractText(txt, Chr(9) & "<questions additionalStrings=" & Chr(34) & "0" & Chr(34) & ">", "</questions>"))
-            Dim curPos As Long
-            Dim LastCurpos As Long
+            Dim curPos As Integer
+            Dim LastCurpos As Integer
             Dim declarationBegin As Long
             Dim bodyStart As Long
             While bDone = False
@@ -76,7 +76,7 @@ Public Class clsLanguage
                     ' entry the tags must follow in the order phrase, translation, timesRight,
                     ' timesWrong. A tag found nowhere later sets the position to -1, and the loop
                     ' ends on the next pass.
-                    translationMatrix(dc).ic = CStr(extractText(txt, Chr(9) & Chr(9) & "<phrase>", Chr(9) & Chr(9) & "</phrase>", LastCurpos, LastCurpos + 0))
+                    translationMatrix(dc).question = CStr(extractText(txt, Chr(9) & Chr(9) & "<phrase>", Chr(9) & Chr(9) & "</phrase>", LastCurpos, LastCurpos + 0))
                     translationMatrix(dc).answer = CStr(extractText(txt, Chr(9) & Chr(9) & "<translation>", Chr(9) & Chr(9) & "</translation>", LastCurpos, LastCurpos + 0))
                     translationMatrix(dc).timesRight = CShort(extractText(txt, Chr(9) & Chr(9) & "<timesRight>", Chr(9) & Chr(9) & "</timesRight>", LastCurpos, LastCurpos + 0))
                     translationMatrix(dc).timesWrong = CShort(extractText(txt, Chr(9) & Chr(9) & "<timesWrong>", Chr(9) & Chr(9) & "</timesWrong>", LastCurpos, LastCurpos + 0))
@@ -473,15 +473,15 @@ Public Class clsLanguage
         Try
             Dim partialMatches As String = String.Empty
             For Each key As CoreClasses.question In translationMatrix
-                If key.ic Is Nothing Then Continue For
+                If key.question Is Nothing Then Continue For
 
                 ' The comparison ignores case through ToUpper. The singular form is only a
                 ' fallback: an exact match anywhere in the list wins, and among several matches
                 ' the last one is kept. Example: "FILES" matches an entry "file" through "FILE".
-                If key.ic.ToUpper = PluralToSingular(wordToTranslate.ToUpper) Then
+                If key.question.ToUpper = PluralToSingular(wordToTranslate.ToUpper) Then
                     partialMatches = key.answer
                 End If
-                If key.ic.ToUpper = wordToTranslate.ToUpper Then
+                If key.question.ToUpper = wordToTranslate.ToUpper Then
                     findWholeWordTranslation = key.answer
                 End If
             Next key

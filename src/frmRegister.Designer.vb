@@ -113,8 +113,8 @@ Partial Class frmRegister
     Me.Option2.RightToLeft = System.Windows.Forms.RightToLeft.No
     Me.Option2.Size = New System.Drawing.Size(105, 25)
     Me.Option2.TabIndex = 8
-    Me.Option2.Text = "Trial"
-    Me.ToolTip1.SetToolTip(Me.Option2, "Select this if you want to use the Trial Version of this program.")
+    Me.Option2.Text = "Registered"
+    Me.ToolTip1.SetToolTip(Me.Option2, "Select this if you already purchased this software.")
     Me.Option2.UseVisualStyleBackColor = False
     '
     'Option1
@@ -130,8 +130,8 @@ Partial Class frmRegister
     Me.Option1.Size = New System.Drawing.Size(105, 20)
     Me.Option1.TabIndex = 1
     Me.Option1.TabStop = True
-    Me.Option1.Text = "Registered"
-    Me.ToolTip1.SetToolTip(Me.Option1, "Select this if you already purchased this software.")
+    Me.Option1.Text = "Trial"
+    Me.ToolTip1.SetToolTip(Me.Option1, "Select this if you want to use the Trial Version of this program.")
     Me.Option1.UseVisualStyleBackColor = False
     '
     'btnBuy
