@@ -9,12 +9,12 @@ Public Class TrialBox
 
     Public Sub New()
         Dim daysLeft As Long = KeyFileType.TrialLength - DateDiff(DateInterval.Day, KeyFile.trialStartdate, Today)
-        Text = productName
+        Text = [Global].productName
         FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
         StartPosition = FormStartPosition.CenterScreen
         ClientSize = New Drawing.Size(300, 96)
         lblDaysLeft.SetBounds(12, 12, 276, 40)
-        lblDaysLeft.Text = "You have " & daysLeft & " days left in your trial of " & productName & "."
+        lblDaysLeft.Text = "You have " & daysLeft & " days left in your trial of " & [Global].productName & "."
         btnOK.SetBounds(112, 60, 75, 24)
         btnOK.Text = "OK"
         btnOK.DialogResult = Windows.Forms.DialogResult.OK

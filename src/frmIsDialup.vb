@@ -10,12 +10,12 @@ Public Class frmIsDialup
     Public WithEvents btnClose As New Button
 
     Public Sub New()
-        Text = productName
+        Text = [Global].productName
         FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
         StartPosition = FormStartPosition.CenterScreen
         ClientSize = New Drawing.Size(320, 136)
         lblInfo.SetBounds(12, 12, 296, 32)
-        lblInfo.Text = "Quote this serial and machine ID to activate " & productName & " by other means."
+        lblInfo.Text = "Quote this serial and machine ID to activate " & [Global].productName & " by other means."
         txtSerial.SetBounds(12, 48, 296, 20)
         txtSerial.ReadOnly = True
         txtUID.SetBounds(12, 74, 296, 20)

@@ -40,7 +40,7 @@ Public Module modStringManipulation
         Return bAns
     End Function
     Public Function integerToByteArraySlower(ByVal theInt As Integer) As Byte()
-        Dim theArray(4) As Byte
+        Dim theArray(3) As Byte
         theArray(0) = CByte(theInt And 255)
 
         theArray(1) = CByte((theInt And 65280) >> 8)
@@ -53,7 +53,7 @@ Public Module modStringManipulation
         theBytes = BitConverter.GetBytes(theInt)
     End Sub
     Public Function byteArrayToString(ByRef theBytes As Byte()) As String
-        Return theBytes.ToString()
+        Return System.Text.Encoding.ASCII.GetString(theBytes)
     End Function
     Public Function readRtfToString(ByVal path As String) As String
         Try

@@ -7,6 +7,8 @@ Public Class DialogTests
         [Global].KeyFile = New KeyFileType With {.istrial = True, .trialStartdate = Today.AddDays(-10)}
         Using box As New TrialBox
             Assert.Contains(" " & (KeyFileType.TrialLength - 10) & " days", box.lblDaysLeft.Text)
+            Assert.EndsWith(" of Sample Product.", box.lblDaysLeft.Text)
+            Assert.Equal("Sample Product", box.Text)
         End Using
     End Sub
 
@@ -20,6 +22,8 @@ Public Class DialogTests
             GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(RegBox, New Object() {New KeyEventArgs(Keys.A Or Keys.Shift Or Keys.Control)})
             Dim dialup As frmIsDialup = Application.OpenForms.OfType(Of frmIsDialup)().Single()
             Assert.Equal("SERIAL-1234", dialup.txtSerial.Text)
+            Assert.Equal("Sample Product", dialup.Text)
+            Assert.Contains(" activate Sample Product ", dialup.lblInfo.Text)
             Assert.Equal([Global].ActivationInfo.UID, dialup.txtUID.Text)
             Assert.Equal("SERIAL-1234", [Global].KeyFile.Serial)
             dialup.btnClose.PerformClick()

@@ -35,4 +35,13 @@ Public Class StringManipulationTests
         Assert.Equal(2L, findStringIn2Dstring(words, "BETA", True))
         Assert.Equal(-1L, findStringIn2Dstring(words, "gamma", True))
     End Sub
+
+    <Fact>
+    Public Sub ByteHelpersGiveFourBytesAndAsciiText()
+        Dim bytes As Byte() = Nothing
+        integerToByteArray(258, bytes)
+        Assert.Equal(bytes, integerToByteArraySlower(258))
+        Assert.Equal(New Byte() {2, 1, 0, 0}, bytes)
+        Assert.Equal("OK 42", byteArrayToString(New Byte() {79, 75, 32, 52, 50}))
+    End Sub
 End Class
