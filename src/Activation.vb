@@ -372,7 +372,7 @@ Public Class Activation
         If stream Is Nothing Then Return serverResponse.ServerNotFound
         Try
             SecureChannel.AttemptWriteTrialKeyRequest(PublicKey, request, stream)
-            Dim reply As String = System.Text.Encoding.ASCII.GetString(SecureChannel.ReadBytes(PublicKey, stream))
+            Dim reply As String = byteArrayToString(SecureChannel.ReadBytes(PublicKey, stream))
             Return ProcessReturn(reply, getAction(reply), stream)
         Finally
             stream.Close()
