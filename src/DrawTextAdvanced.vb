@@ -41,12 +41,13 @@ Public Class DrawTextAdvanced
                                   ByVal centerX As Long, ByVal centerY As Long, _
                                   ByVal ClientWidth As Double, ByVal clientHeight As Double, _
                                   ByVal direction As Direction, ByVal orientation As Orientation, ByVal rotationAngle As Double, Optional ByVal flipTextVertical As Boolean = 0, Optional ByVal autoShrinkTextDegrees As Double = 0.0, Optional ByVal letterSpacing As Double = 1.1)
-        ' dX and dY are how far the requested center sits from the client center. Example: centerX
-        ' 200 with ClientWidth 500 gives -50. The Double result is rounded when stored in a Long.
+        ' dX and dY move the circle, whose radius is half the smaller client dimension, so that its
+        ' center lands on the requested point. Example: centerX 200 with a 500x300 client area
+        ' gives 50. The Double result is rounded when stored in a Long.
         Dim dX As Long
-        dX = centerX - (ClientWidth / 2)
+        dX = centerX - (Math.Min(ClientWidth, clientHeight) / 2)
         Dim dY As Long
-        dY = centerY - (clientHeight / 2)
+        dY = centerY - (Math.Min(ClientWidth, clientHeight) / 2)
 
         Dim flipValue As Integer
         flipValue = 0
@@ -132,9 +133,9 @@ Public Class DrawTextAdvanced
                     Dim i As Integer
                     For i = 0 To text.Length - 1
                         g.TranslateTransform(CSng(pdy * ((1.0 - Math.Cos((2 * Math.PI / text.Length * i) + rotationAngle / 180 * Math.PI)))) + dX, CSng(pdy * (1.0 - Math.Sin((2 * Math.PI / text.Length * i) + rotationAngle / 180 * Math.PI))) + dY)
-                        ' Integer division sets the rotation step, while the position above uses
-                        ' exact 2π/length. Example: 7 chars rotate 51 degrees per step.
-                        g.RotateTransform(-90 + CSng(rotationAngle) + ((360 \ text.Length) * i))
+                        ' The rotation step is 360/length degrees, the same step as the position
+                        ' above. Example: 8 chars rotate 45 degrees per step.
+                        g.RotateTransform(-90 + CSng(rotationAngle) + ((360 / text.Length) * i))
                         g.DrawString(text.Chars(i).ToString(), font, brush, 0, 0)
                         g.ResetTransform()
                     Next
@@ -142,7 +143,7 @@ Public Class DrawTextAdvanced
                     Dim i As Integer
                     For i = 0 To text.Length - 1
                         g.TranslateTransform(CSng(pdy * ((1.0 - Math.Cos((2 * Math.PI / text.Length * i) + rotationAngle / 180 * Math.PI)))) + dX, CSng(pdy * (1.0 + Math.Sin((2 * Math.PI / text.Length * i) + rotationAngle / 180 * Math.PI))) + dY)
-                        g.RotateTransform(-90 - CSng(rotationAngle) - ((360 \ text.Length) * i))
+                        g.RotateTransform(-90 - CSng(rotationAngle) - ((360 / text.Length) * i))
                         g.DrawString(text.Chars(i).ToString(), font, brush, 0, 0)
                         g.ResetTransform()
                     Next
@@ -158,6 +159,8 @@ Public Class DrawTextAdvanced
                 g.DrawString(text, font, brush, 0, 0)
                 g.ResetTransform()
         End Select
+        sf.Dispose()
+        brush.Dispose()
     End Sub
     ''' <summary>
     ''' Reversal works per Char, so surrogate pairs and combining marks end up in reversed order.

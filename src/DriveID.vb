@@ -6,8 +6,9 @@ Public Class DriveID
     ''' throw.
     ''' </summary>
     Public Shared Function DriveSN(DriveLetter As String) As String
-        Dim disk As New ManagementObject(String.Format(l._ln.DriveIDa, DriveLetter))
-        Return disk.Properties(l._ln.DriveIDb).Value.ToString()
+        Using disk As New ManagementObject(String.Format(l._ln.DriveIDa, DriveLetter))
+            Return disk.Properties(l._ln.DriveIDb).Value.ToString()
+        End Using
     End Function
     Public Shared Function getDriveSerial(ByVal driveName As String) As String
         Dim oDrive As New DriveInfo(driveName)

@@ -7,13 +7,12 @@ Module fileManipulation
       Optional ByRef ErrInfo As String = Nothing) As String
 
         Dim strContents As String
-        Dim objReader As StreamReader
 
         Try
 
-            objReader = New StreamReader(FullPath)
-            strContents = objReader.ReadToEnd()
-            objReader.Close()
+            Using objReader As New StreamReader(FullPath)
+                strContents = objReader.ReadToEnd()
+            End Using
             Return strContents
 
         Catch Ex As Exception
@@ -25,17 +24,16 @@ Module fileManipulation
     Public Function SaveTextToFile _
      (ByVal strData As String, _
       ByVal FullPath As String, _
-      Optional ByVal ErrInfo As String = "") As Boolean
+      Optional ByRef ErrInfo As String = "") As Boolean
 
 
 
         Dim bAns As Boolean = False
-        Dim objReader As StreamWriter
         Try
             ' Append is False, so an existing file is overwritten.
-            objReader = New StreamWriter(FullPath, False, System.Text.Encoding.GetEncoding(l._ln.ASCII)) 'added value to allow ItemplateData to be processed correctly.
-            objReader.Write(strData)
-            objReader.Close()
+            Using objReader As New StreamWriter(FullPath, False, System.Text.Encoding.GetEncoding(l._ln.ASCII)) 'added value to allow ItemplateData to be processed correctly.
+                objReader.Write(strData)
+            End Using
             bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message

@@ -9,11 +9,11 @@ Public Class ServiceControl
             If svcController.Status.Equals(ServiceControllerStatus.Paused) Then
                 'If the service is paused, continue it.
                 svcController.[Continue]()
-                svcController.WaitForStatus(ServiceControllerStatus.Running)
+                svcController.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             Else
                 'If the service is stopped, start it.
                 svcController.Start()
-                svcController.WaitForStatus(ServiceControllerStatus.Running)
+                svcController.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             End If
 
             Return True

@@ -12,8 +12,8 @@ Public Class Update
             Dim text As String = getWebJunk(updateURL)
             If Not (text = String.Empty) Then
                 text = text.Replace(Chr(0), String.Empty)
-                For Each str As String In text.Split(New String() {vbCrLf}, StringSplitOptions.None)
-                    Dim tokens As String() = str.Split("="c)
+                For Each str As String In text.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
+                    Dim tokens As String() = str.Split(New Char() {"="c}, 2)
                     Select Case tokens(0).ToLower
                         Case "version"
                             returnVal.version = CInt(tokens(1))
@@ -65,7 +65,7 @@ Public Class Update
                 End If
             Else
                 createString = createString & path
-                If IO.Directory.Exists(createString) = False Then
+                If createString <> String.Empty AndAlso IO.Directory.Exists(createString) = False Then
                     System.IO.Directory.CreateDirectory(createString)
                 End If
             End If

@@ -35,7 +35,7 @@ Public Class clsJoystickSlim
     Public Function getJoystickList(ByVal theDeviceClass As DeviceClass, ByVal handle As IntPtr) As Dictionary(Of Guid, String)
         Dim retVal As New Dictionary(Of Guid, String)
         Dim dircetInputuu As New DirectInput()
-        For Each current As DeviceInstance In dircetInputuu.GetDevices(DeviceClass.GameController, DeviceEnumerationFlags.AttachedOnly)
+        For Each current As DeviceInstance In dircetInputuu.GetDevices(theDeviceClass, DeviceEnumerationFlags.AttachedOnly)
             Try
                 retVal.Add(current.InstanceGuid, current.ProductName)
             Catch
@@ -53,11 +53,11 @@ Public Class clsJoystickSlim
         Dim retVal As New Dictionary(Of Guid, String)
 
         Dim dircetInputuu As New DirectInput()
-        For Each current As DeviceInstance In dircetInputuu.GetDevices(DeviceClass.GameController, DeviceEnumerationFlags.AttachedOnly)
+        For Each current As DeviceInstance In dircetInputuu.GetDevices(theDeviceClass, DeviceEnumerationFlags.AttachedOnly)
             Try
                 retVal.Add(current.InstanceGuid, current.ProductName)
                 joystickInner = New Joystick(dircetInputuu, current.InstanceGuid)
-                joystickInner.SetCooperativeLevel(handle, (CooperativeLevel.Exclusive Or CooperativeLevel.Foreground Or CooperativeLevel.Background))
+                joystickInner.SetCooperativeLevel(handle, (CooperativeLevel.Exclusive Or CooperativeLevel.Background))
             Catch
             End Try
         Next
@@ -719,7 +719,7 @@ Public Class clsJoystickSlim
 
     'this if found a move that is greater than the tolereance
     Public Function stickMoved(ByVal enableZ As Boolean) As Integer
-        Dim retVal As Integer = 0
+        Dim retVal As Integer = -1
         If isMovement(enableZ, movementTolerance, 0) Then
             retVal = 0
         ElseIf isMovement(enableZ, movementTolerance, 1) Then
@@ -740,7 +740,7 @@ Public Class clsJoystickSlim
             Select Case Xe.Name
                 Case "GUID"
                     Try
-                        CreateDevice(Nothing, New Guid(Xe.InnerText))
+                        CreateDevice(handle, New Guid(Xe.InnerText))
                     Catch ex As Exception
                     End Try
                 Case "movementTolerance" 'DOUBLE
@@ -755,7 +755,7 @@ Public Class clsJoystickSlim
 
     ''' <summary>
     ''' XmlResolver = Nothing stops external entities and DTDs from being fetched during Load. A
-    ''' missing file only shows a message, and the StreamReader then throws. A document without
+    ''' missing file only shows a message and loads nothing. A document without
     ''' joystickData leaves joystickNodeData Nothing.
     ''' </summary>
     Public Sub loadJoystickSettings(ByVal sFile As String, ByVal handle As IntPtr)
@@ -763,6 +763,7 @@ Public Class clsJoystickSlim
         xmlFIle.XmlResolver = Nothing
         If Not IO.File.Exists(sFile) Then
             MsgBox("file doesn't exist" & sFile, MsgBoxStyle.OkOnly)
+            Exit Sub
         End If
         Using reader As New IO.StreamReader(sFile, System.Text.Encoding.GetEncoding("iso-8859-1"))
             xmlFIle.Load(reader)
@@ -789,7 +790,7 @@ Public Class clsJoystickSlim
     Public Function getJoystickSettingsXML() As String
         Dim retVal As String = String.Empty
         retVal &= "<settings>"
-        retVal &= "<name>" & Me.name & "</name>"
+        retVal &= "<name>" & System.Security.SecurityElement.Escape(Me.name) & "</name>"
         Try ' probably nothing to run yet
             retVal &= "<GUID>" & Me.getGUID & "</GUID>"
         Catch ex As Exception

@@ -85,9 +85,8 @@ Public Class clsLanguage
                     bodyStart = InStr(LastCurpos, txt, Chr(9) & Chr(9) & "<distractors>")
 
                     ' Distractors belong to this entry only when their tag comes before the next
-                    ' phrase tag. When no later phrase exists, declarationBegin is 0 and this
-                    ' block is skipped.
-                    If bodyStart < declarationBegin Then
+                    ' phrase tag, or when no later phrase exists and declarationBegin is 0.
+                    If bodyStart < declarationBegin Or declarationBegin = 0 Then
                         ' The stored value keeps the opening tag in front. An empty body leaves
                         ' only the tag, which the next lines reset to empty.
                         translationMatrix(dc).distractors = Chr(9) & Chr(9) & "<distractors>" & extractText(txt, Chr(9) & Chr(9) & "<distractors>", Chr(9) & Chr(9) & "</distractors>", LastCurpos, LastCurpos + 0)
@@ -155,13 +154,12 @@ Public Class clsLanguage
         ' Opens a file and returns it as a string
 
         Dim strContents As String = String.Empty
-        Dim objReader As System.IO.StreamReader
 
         Try
             ' StreamReader detects a byte order mark and otherwise reads UTF-8.
-            objReader = New System.IO.StreamReader(FullPath)
-            strContents = objReader.ReadToEnd()
-            objReader.Close()
+            Using objReader As New System.IO.StreamReader(FullPath)
+                strContents = objReader.ReadToEnd()
+            End Using
         Catch Ex As Exception
             ' Only the message is kept; the original exception type and stack trace are lost.
             Throw New ApplicationException(Ex.Message)
@@ -227,7 +225,7 @@ Public Class clsLanguage
             Catch EX2 As Exception
             End Try
         Next
-        If newc Is Nothing Then
+        If TypeOf formToTranslate Is Form Then
             Try
 
                 CType(formToTranslate, Control).Text = TrimEX(dirtyString(findBestTranslation(formToTranslate.Text, translationMatrix)))
@@ -258,7 +256,7 @@ Public Class clsLanguage
         If codeSafe = False Then
             dirtyString = Replace(dirtyString, Chr(13), Chr(32))
             dirtyString = Replace(dirtyString, Chr(7), Chr(183))
-            dirtyString = Replace(dirtyString, Chr(46), Chr(216))
+            dirtyString = Replace(dirtyString, Chr(216), Chr(46))
             dirtyString = Replace(dirtyString, Chr(217), Chr(32))
             dirtyString = Replace(dirtyString, Chr(153), Chr(32))
         End If
@@ -497,7 +495,7 @@ Public Class clsLanguage
     ''' <returns>Returns String of Translated Phrase</returns>
     ''' <remarks></remarks>
     Public Function PluralToSingular(ByVal plural As String) As String
-        ' Irregular forms are checked first. The "es" rule checks the character four from the end
+        ' Irregular forms are checked first. The "ies" rule checks the character four from the end
         ' and drops three characters, so "cities" becomes "city". Otherwise a final "s" is
         ' dropped.
         Dim lookupString As String = plural.ToLower
@@ -511,7 +509,7 @@ Public Class clsLanguage
             PluralToSingular = "woman"
         ElseIf lookupString = "mice" Then
             PluralToSingular = "mouse"
-        ElseIf lookupString.EndsWith("es") AndAlso lookupString.Length >= 4 AndAlso "aeiou".IndexOf(lookupString.Substring(lookupString.Length - 4, 1)) < 0 Then
+        ElseIf lookupString.EndsWith("ies") AndAlso lookupString.Length >= 4 AndAlso "aeiou".IndexOf(lookupString.Substring(lookupString.Length - 4, 1)) < 0 Then
             PluralToSingular = plural.Substring(0, plural.Length - 3) & "y"
         ElseIf lookupString.EndsWith("s") Then
             PluralToSingular = plural.Substring(0, plural.Length - 1)

@@ -25,13 +25,12 @@ Public Module modStringManipulation
 
         Return str_Renamed
     End Function
-    Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+    Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
-        Dim objReader As IO.StreamWriter
         Try
-            objReader = New IO.StreamWriter(FullPath, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
-            objReader.Write(strData)
-            objReader.Close()
+            Using objReader As New IO.StreamWriter(FullPath, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
+                objReader.Write(strData)
+            End Using
             bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message
@@ -58,10 +57,11 @@ Public Module modStringManipulation
     Public Function readRtfToString(ByVal path As String) As String
         Try
             Dim origString As String = String.Empty
-            Dim rText As New RichTextBox()
-            Dim rText2 As String = IO.File.ReadAllText(path)
-            rText.Rtf = rText2
-            Return rText.Text
+            Using rText As New RichTextBox()
+                Dim rText2 As String = IO.File.ReadAllText(path)
+                rText.Rtf = rText2
+                Return rText.Text
+            End Using
         Catch ex As Exception
             Return "There was an error backing up the game file.  Your content will still upload.  You will need to fix the problems with your drive.  If your progress file is not on a local drive, you should keep a copy on a local drive."
         End Try

@@ -19,4 +19,19 @@ Public Class DrawTextTests
             Assert.True(inked > 100, orientation.ToString() & " drew " & inked & " dark pixels")
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CircleIsCentredOnTheRequestedPointInAWideClientArea()
+        Using bitmap As New Bitmap(300, 200), g As Graphics = Graphics.FromImage(bitmap), font As New Font(FontFamily.GenericSansSerif, 12)
+            g.Clear(Color.White)
+            DrawTextAdvanced.DrawTextArc(g, "CoreClasses CoreClasses ", font, Color.Black, 150, 100, 300, 200, DrawTextAdvanced.Direction.Clockwise, DrawTextAdvanced.Orientation.Circle, 0)
+            Dim sumX As Long = 0, inked As Long = 0
+            For x As Integer = 0 To 299
+                For y As Integer = 0 To 199
+                    If bitmap.GetPixel(x, y).R < 128 Then sumX += x : inked += 1
+                Next
+            Next
+            Assert.InRange(sumX / inked, 135.0, 165.0)
+        End Using
+    End Sub
 End Class

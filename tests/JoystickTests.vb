@@ -77,6 +77,12 @@ Public Class JoystickTests
             Assert.Equal(75UI, second.mouseSpeed)
             pad.State.Buttons(0) = True
             Assert.True(second.isButtonDown("0"))
+
+            ' A missing file is only reported, and the settings stay as they were.
+            Dim answered As Func(Of Integer) = AnswerMessages(DialogResult.OK)
+            second.loadJoystickSettings(TempFile("no-such-joystick.xml"), IntPtr.Zero)
+            Assert.Equal(1, answered())
+            Assert.Equal("Saved Pad", second.name)
         Finally
             pad.Detach()
             other.Detach()

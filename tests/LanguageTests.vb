@@ -11,21 +11,22 @@ Public Class LanguageTests
         IO.File.WriteAllText(path, "<language>" & vbCrLf & vbTab & "<questions additionalStrings=""0"">3</questions>" & vbCrLf &
                              entry("open", "abrir") & entry("file", "archivo") & entry("save", "שמור") & "</language>")
         clsLanguage.translationMatrix = New List(Of question)
-        Dim form As New Form
+        Dim form As New Form With {.Text = "save"}
         Dim tips As New ToolTip
         Dim button As New Button With {.Text = "Open files"}
         Dim label As New Label With {.Text = "save"}
         Dim panel As New Panel
         panel.Controls.Add(label)
         form.Controls.AddRange(New Control() {button, panel})
-        tips.SetToolTip(button, "open file")
+        tips.SetToolTip(button, "open file.")
         Dim target As Control = form
 
         Dim language As New clsLanguage With {.language = path}
         language.translateLanguage(target, tips)
 
         Assert.Equal("Abrir archivo", button.Text)
-        Assert.Equal("Abrir archivo", tips.GetToolTip(button))
+        Assert.Equal("Abrir archivo.", tips.GetToolTip(button))
+        Assert.Equal("שמור", form.Text)
         Assert.Equal("שמור", label.Text)
         Assert.Equal(RightToLeft.Yes, label.RightToLeft)
         Assert.Equal(RightToLeft.No, button.RightToLeft)
