@@ -34,8 +34,8 @@ Public Class clsJoystickSlim
     ''' </summary>
     Public Function getJoystickList(ByVal theDeviceClass As DeviceClass, ByVal handle As IntPtr) As Dictionary(Of Guid, String)
         Dim retVal As New Dictionary(Of Guid, String)
-        Dim dircetInputuu As New DirectInput()
-        For Each current As DeviceInstance In dircetInputuu.GetDevices(theDeviceClass, DeviceEnumerationFlags.AttachedOnly)
+        Dim directInputObj As New DirectInput()
+        For Each current As DeviceInstance In directInputObj.GetDevices(theDeviceClass, DeviceEnumerationFlags.AttachedOnly)
             Try
                 retVal.Add(current.InstanceGuid, current.ProductName)
             Catch
@@ -52,11 +52,11 @@ Public Class clsJoystickSlim
     Public Function findWorkingJoystick(ByVal theDeviceClass As DeviceClass, ByVal handle As IntPtr) As Dictionary(Of Guid, String)
         Dim retVal As New Dictionary(Of Guid, String)
 
-        Dim dircetInputuu As New DirectInput()
-        For Each current As DeviceInstance In dircetInputuu.GetDevices(theDeviceClass, DeviceEnumerationFlags.AttachedOnly)
+        Dim directInputObj As New DirectInput()
+        For Each current As DeviceInstance In directInputObj.GetDevices(theDeviceClass, DeviceEnumerationFlags.AttachedOnly)
             Try
                 retVal.Add(current.InstanceGuid, current.ProductName)
-                joystickInner = New Joystick(dircetInputuu, current.InstanceGuid)
+                joystickInner = New Joystick(directInputObj, current.InstanceGuid)
                 joystickInner.SetCooperativeLevel(handle, (CooperativeLevel.Exclusive Or CooperativeLevel.Background))
             Catch
             End Try
@@ -759,18 +759,18 @@ Public Class clsJoystickSlim
     ''' joystickData leaves joystickNodeData Nothing.
     ''' </summary>
     Public Sub loadJoystickSettings(ByVal sFile As String, ByVal handle As IntPtr)
-        Dim xmlFIle As New XmlDocument
-        xmlFIle.XmlResolver = Nothing
+        Dim xmlFile As New XmlDocument
+        xmlFile.XmlResolver = Nothing
         If Not IO.File.Exists(sFile) Then
             MsgBox("file doesn't exist" & sFile, MsgBoxStyle.OkOnly)
             Exit Sub
         End If
         Using reader As New IO.StreamReader(sFile, System.Text.Encoding.GetEncoding("iso-8859-1"))
-            xmlFIle.Load(reader)
+            xmlFile.Load(reader)
         End Using
-        Dim j = xmlFIle.GetElementsByTagName("joystickData")
+        Dim j = xmlFile.GetElementsByTagName("joystickData")
         Dim joystickNodeData As XmlNode = j(0)
-        If xmlFIle.ChildNodes.Count > 0 Then
+        If xmlFile.ChildNodes.Count > 0 Then
             For Each xN As XmlNode In joystickNodeData.ChildNodes
                 If xN.Name = "settings" Then
                     loadSettingsFromXmlNode(xN, handle)
