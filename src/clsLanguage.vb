@@ -76,8 +76,8 @@ Public Class clsLanguage
                     ' entry the tags must follow in the order phrase, translation, timesRight,
                     ' timesWrong. A tag found nowhere later sets the position to -1, and the loop
                     ' ends on the next pass.
-                    translationMatrix(dc).question = CStr(extractText(txt, Chr(9) & Chr(9) & "<phrase>", Chr(9) & Chr(9) & "</phrase>", LastCurpos, LastCurpos + 0))
-                    translationMatrix(dc).answer = CStr(extractText(txt, Chr(9) & Chr(9) & "<translation>", Chr(9) & Chr(9) & "</translation>", LastCurpos, LastCurpos + 0))
+                    translationMatrix(dc).question = extractText(txt, Chr(9) & Chr(9) & "<phrase>", Chr(9) & Chr(9) & "</phrase>", LastCurpos, LastCurpos + 0)
+                    translationMatrix(dc).answer = extractText(txt, Chr(9) & Chr(9) & "<translation>", Chr(9) & Chr(9) & "</translation>", LastCurpos, LastCurpos + 0)
                     translationMatrix(dc).timesRight = CShort(extractText(txt, Chr(9) & Chr(9) & "<timesRight>", Chr(9) & Chr(9) & "</timesRight>", LastCurpos, LastCurpos + 0))
                     translationMatrix(dc).timesWrong = CShort(extractText(txt, Chr(9) & Chr(9) & "<timesWrong>", Chr(9) & Chr(9) & "</timesWrong>", LastCurpos, LastCurpos + 0))
                     curPos = LastCurpos
@@ -198,8 +198,7 @@ Public Class clsLanguage
     ''' <returns>Returns Control</returns>
     ''' <remarks></remarks>
     Function translateControl(ByRef translationMatrix As System.Collections.Generic.List(Of CoreClasses.question), ByVal formToTranslate As System.Windows.Forms.Control, ByVal theToolTip As ToolTip) As Control
-        Dim newc As New Control
-        newc = formToTranslate
+        Dim newc As Control = formToTranslate
 
         ' Children are translated depth-first before their parent's own text. A failure on one
         ' control does not stop its siblings.
@@ -228,11 +227,11 @@ Public Class clsLanguage
         If TypeOf formToTranslate Is Form Then
             Try
 
-                CType(formToTranslate, Control).Text = TrimEX(dirtyString(findBestTranslation(formToTranslate.Text, translationMatrix)))
+                formToTranslate.Text = TrimEX(dirtyString(findBestTranslation(formToTranslate.Text, translationMatrix)))
 
-                Dim tipText As String = theToolTip.GetToolTip(CType(formToTranslate, Control))
+                Dim tipText As String = theToolTip.GetToolTip(formToTranslate)
                 tipText = TrimEX(dirtyString(findBestTranslation(tipText, translationMatrix)))
-                theToolTip.SetToolTip(CType(formToTranslate, Control), tipText)
+                theToolTip.SetToolTip(formToTranslate, tipText)
             Catch EX2 As Exception
 
             End Try
@@ -280,26 +279,26 @@ Public Class clsLanguage
             translationMatrix = CoreClasses.clsLanguage.translationMatrix
         End If
 
-        Dim sw As String
-        Dim st() As String
-        Dim de As String = String.Empty
+        Dim translation As String
+        Dim words() As String
+        Dim joined As String = String.Empty
         ' Splits on single spaces only. Each word is tried whole first, then piece by piece, and
         ' an untranslated word is kept. The words are rejoined with one space each.
-        st = phrase.Split(New Char() {" "c})
-        sw = String.Empty
-        For i As Long = 0 To st.Length - 1
-            sw = findWholeWordTranslation(st(i))
+        words = phrase.Split(New Char() {" "c})
+        translation = String.Empty
+        For i As Long = 0 To words.Length - 1
+            translation = findWholeWordTranslation(words(i))
             ' "[W]" marks a failed lookup, so a stored translation whose text is exactly "[W]"
             ' counts as not found.
-            If sw = "[W]" Then sw = findPartialWordTranslation(st(i))
-            If sw <> "[W]" Then
-                st(i) = sw
+            If translation = "[W]" Then translation = findPartialWordTranslation(words(i))
+            If translation <> "[W]" Then
+                words(i) = translation
             End If
         Next
-        For Each word As String In st
-            de &= word & " "
+        For Each word As String In words
+            joined &= word & " "
         Next
-        findBestTranslation = de.Trim
+        findBestTranslation = joined.Trim
         findBestTranslation = SentenceCase(findBestTranslation)
     End Function
 
