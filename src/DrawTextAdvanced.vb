@@ -170,13 +170,13 @@ Public Class DrawTextAdvanced
         Array.Reverse(charArray)
         Return New String(charArray)
     End Function
-    Private Shared Function findMaxAngle(ByVal g As Graphics, ByVal x As [String], ByRef y As Font, ByVal radius As Double) As Double
+    Private Shared Function findMaxAngle(ByVal g As Graphics, ByVal text As String, ByRef font As Font, ByVal radius As Double) As Double
         ' The width comes from TextRenderer, which does not use g. This hint is only a change left
         ' behind on g.
         g.TextRenderingHint = Drawing.Text.TextRenderingHint.SingleBitPerPixel
-        Dim tSize As [SizeF] = TextRenderer.MeasureText(x, y)
-        If (x = l._VBStrings._19) Then
-            x = String.Empty
+        Dim tSize As SizeF = TextRenderer.MeasureText(text, font)
+        If (text = l._VBStrings._19) Then
+            text = String.Empty
         End If
 
         Dim aTempPoint As New Point(0, 0)
