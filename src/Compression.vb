@@ -34,7 +34,7 @@ Public Class Compression
         Dim extracted As New IO.MemoryStream()
 
         ' GZipStream needs buffer (some kind of temporary storage for data besing processed)
-        Dim dummy(4026) As Byte
+        Dim buffer(4026) As Byte
         Dim n As Integer = 0
 
         ' Create new GZipStream with already compressed MemoryStream
@@ -42,13 +42,13 @@ Public Class Compression
         Dim comped As New GZipStream(ms, System.IO.Compression.CompressionMode.Decompress)
         ' Loop until there is no readed data from comped stream
         ' This is classic way of unpacking from stream
-        n = comped.Read(dummy, 0, dummy.Length)
+        n = comped.Read(buffer, 0, buffer.Length)
         ' The buffer holds 4027 bytes because VB array bounds are inclusive. Read returns 0 only
         ' at the end of the data, and only the n bytes read are copied. Data that is not valid
         ' gzip throws from Read.
         While n <> 0
-            extracted.Write(dummy, 0, n)
-            n = comped.Read(dummy, 0, dummy.Length)
+            extracted.Write(buffer, 0, n)
+            n = comped.Read(buffer, 0, buffer.Length)
         End While
         comped.Close()
 

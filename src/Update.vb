@@ -35,9 +35,6 @@ Public Class Update
 
     End Function
     Public Shared Function DownloadFile(ByVal url As String, ByVal dest As String) As Boolean
-        Dim Err_Renamed As String = String.Empty
-
-
         Try
             createTheDarnPath(Path.GetDirectoryName(dest))
 

@@ -6,24 +6,24 @@ Public Module modStringManipulation
         Dim startLetters As String = Mid(theString, CInt(startingPoint), searchingFor.Length)
         Return startLetters = searchingFor
     End Function
-    Public Function TrimAM(ByRef str_Renamed As String) As String
+    Public Function TrimAM(ByRef theString As String) As String
         Dim strLeft As String
         Dim strRight As String
-        strLeft = Left(str_Renamed, 1)
-        strRight = Right(str_Renamed, 1)
+        strLeft = Left(theString, 1)
+        strRight = Right(theString, 1)
 
         Do While strLeft = vbLf Or strLeft = vbCr Or strLeft = vbTab Or strLeft = " " Or strLeft = " " Or strLeft = " " Or strLeft = " " Or strLeft = " "
-            str_Renamed = Mid(str_Renamed, 2)
-            strLeft = Left(str_Renamed, 1)
+            theString = Mid(theString, 2)
+            strLeft = Left(theString, 1)
         Loop
-        strRight = Right(str_Renamed, 1)
+        strRight = Right(theString, 1)
 
         Do While strRight = vbLf Or strRight = vbCr Or strRight = vbTab Or strRight = " " Or strRight = " " Or strRight = " " Or strRight = " " Or strRight = " "
-            str_Renamed = Left(str_Renamed, Len(str_Renamed) - 1)
-            strRight = Right(str_Renamed, 1)
+            theString = Left(theString, Len(theString) - 1)
+            strRight = Right(theString, 1)
         Loop
 
-        Return str_Renamed
+        Return theString
     End Function
     Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
@@ -56,10 +56,8 @@ Public Module modStringManipulation
     End Function
     Public Function readRtfToString(ByVal path As String) As String
         Try
-            Dim origString As String = String.Empty
             Using rText As New RichTextBox()
-                Dim rText2 As String = IO.File.ReadAllText(path)
-                rText.Rtf = rText2
+                rText.Rtf = IO.File.ReadAllText(path)
                 Return rText.Text
             End Using
         Catch ex As Exception
